@@ -440,10 +440,11 @@ Partial Public Class MainWindow
 
         UpdateGroupCheckStateFromChildren(group)
 
+        ' SetCurrentValue keeps the CheckState binding, which a plain assignment would override.
         If group.CheckState.HasValue Then
-            checkbox.IsChecked = group.CheckState.Value
+            checkbox.SetCurrentValue(CheckBox.IsCheckedProperty, group.CheckState.Value)
         Else
-            checkbox.IsChecked = Nothing
+            checkbox.SetCurrentValue(CheckBox.IsCheckedProperty, Nothing)
         End If
 
         RecountSelection()
