@@ -339,12 +339,13 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' StreamReader detects a byte order mark and otherwise decodes as UTF-8, substituting invalid
-    ''' bytes rather than failing. The fallback list is therefore reached only when reading throws.
+    ''' StreamReader detects a byte order mark and otherwise decodes as strict UTF-8, so invalid bytes
+    ''' throw and the fallback list is tried. UTF-16 LE is tried only on bytes holding a zero, which
+    ''' this mostly ASCII format always has in UTF-16 and never has in a single-byte code page.
     ''' </summary>
     Private Function ReadLinesWithFallback(ByVal filePath As String) As String()
         Try
-            Using sr As New IO.StreamReader(filePath, True)
+            Using sr As New IO.StreamReader(filePath, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True), True)
                 Dim text = sr.ReadToEnd()
                 _vm.Status = $"Loaded with {sr.CurrentEncoding.WebName}"
                 _vm.Notify(NameOf(MainViewModel.Status))
@@ -354,13 +355,14 @@ Partial Public Class MainWindow
         End Try
 
         Dim encodings As (Encoding, String)() = {
-        (New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=False), "utf-8"),
+        (New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True), "utf-8"),
         (Encoding.Unicode, "utf-16le"),
         (Encoding.GetEncoding(1252), "cp1252")
     }
 
         Dim bytes = IO.File.ReadAllBytes(filePath)
         For Each enc In encodings
+            If enc.Item2 = "utf-16le" AndAlso Array.IndexOf(bytes, CByte(0)) < 0 Then Continue For
             Try
                 Dim text = enc.Item1.GetString(bytes)
                 _vm.Status = $"Loaded with {enc.Item2}"
