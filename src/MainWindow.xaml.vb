@@ -151,7 +151,7 @@ Partial Public Class MainWindow
             For Each it In g.Items
                 it.IsChecked = False
             Next
-            g.CheckState = CType(False, Boolean?)
+            g.CheckState = False
         Next
 
         _vm.Groups.Clear()
