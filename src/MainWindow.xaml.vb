@@ -421,7 +421,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub GroupCheckBox_PreviewKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If e.Key = Key.[Space] OrElse e.Key = Key.Enter Then
+        If e.Key = Key.Space OrElse e.Key = Key.Enter Then
             CoerceGroupCheck(sender, e)
         End If
     End Sub
@@ -785,7 +785,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub SearchBox_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If e.Key = Key.[Enter] Then
+        If e.Key = Key.Enter Then
             SearchSelect_Click(sender, e)
             e.Handled = True
         End If
