@@ -354,7 +354,7 @@ Partial Public Class MainWindow
         Catch
         End Try
 
-        Dim encodings As (Encoding, String)() = {
+        Dim encodings As (Encoding As Encoding, Name As String)() = {
         (New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True), "utf-8"),
         (Encoding.Unicode, "utf-16le"),
         (Encoding.GetEncoding(1252), "cp1252")
@@ -362,10 +362,10 @@ Partial Public Class MainWindow
 
         Dim bytes = IO.File.ReadAllBytes(filePath)
         For Each enc In encodings
-            If enc.Item2 = "utf-16le" AndAlso Array.IndexOf(bytes, CByte(0)) < 0 Then Continue For
+            If enc.Name = "utf-16le" AndAlso Array.IndexOf(bytes, CByte(0)) < 0 Then Continue For
             Try
-                Dim text = enc.Item1.GetString(bytes)
-                _vm.Status = $"Loaded with {enc.Item2}"
+                Dim text = enc.Encoding.GetString(bytes)
+                _vm.Status = $"Loaded with {enc.Name}"
                 _vm.Notify(NameOf(MainViewModel.Status))
                 Return SplitToLines(text)
             Catch
