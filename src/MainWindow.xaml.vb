@@ -77,8 +77,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub ApplyGroupFilter()
-        Dim v = TryCast(Me.Resources("GroupsView"), CollectionViewSource)
-        Dim view As ICollectionView = If(v Is Nothing, Nothing, v.View)
+        Dim viewSource = TryCast(Me.Resources("GroupsView"), CollectionViewSource)
+        Dim view As ICollectionView = If(viewSource Is Nothing, Nothing, viewSource.View)
         If view Is Nothing Then Return
 
         ' The filter captures the flag's current value, so a change to ShowHiddenGroups only takes
