@@ -340,8 +340,9 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' StreamReader detects a byte order mark and otherwise decodes as strict UTF-8, so invalid bytes
-    ''' throw and the fallback list is tried. UTF-16 LE is tried only on bytes holding a zero, which
-    ''' this mostly ASCII format always has in UTF-16 and never has in a single-byte code page.
+    ''' throw and the fallback list is tried; it holds no UTF-8 entry, which would only fail again.
+    ''' UTF-16 LE is tried only on bytes holding a zero, which this mostly ASCII format always has in
+    ''' UTF-16 and never has in a single-byte code page.
     ''' </summary>
     Private Function ReadLinesWithFallback(ByVal filePath As String) As String()
         Try
@@ -355,7 +356,6 @@ Partial Public Class MainWindow
         End Try
 
         Dim encodings As (Encoding As Encoding, Name As String)() = {
-        (New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True), "utf-8"),
         (Encoding.Unicode, "utf-16le"),
         (Encoding.GetEncoding(1252), "cp1252")
     }
